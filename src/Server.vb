@@ -15,7 +15,7 @@ Public Class Server
     Private Const RECLAIM_TIME As Integer = 500
     Private Const LOCAL_PORT As Integer = 25
     Private m_localPort As Integer
-    Private m_observers As ArrayList
+    Private m_observers As ArrayList = New ArrayList()
     ''' <summary>
     ''' The Synchronized wrapper guards only single calls, so every enumeration and multi-step
     ''' change also locks SyncRoot.
@@ -105,7 +105,12 @@ Public Class Server
                     AddHandler conn.CommandReceived, AddressOf Connection_CommandReceived
                     AddHandler conn.IdleTimeout, AddressOf Connection_IdleTimeout
                     m_connections.Add( conn )
-                    NotifyObservers( String.Format( "Client Connect:{0}", conn.RemoteEndPoint.Address.ToString ) )
+                    ' A client that has already hung up or reset may leave no address to report.
+                    Try
+                        NotifyObservers( String.Format( "Client Connect:{0}", conn.RemoteEndPoint.Address.ToString ) )
+                    Catch ex As ObjectDisposedException
+                        NotifyObservers( "Client Connect" )
+                    End Try
                 End SyncLock
             Else
                 Thread.Sleep( 100 )
@@ -172,7 +177,11 @@ Public Class Server
     Private Sub Connection_CommandReceived( ByVal sender As Object, ByVal e As CommandReceivedEventArgs )
         Dim connection As Connection = CType( sender, Connection )
         Dim command As String = e.Command
-        NotifyObservers( command )
+        ' The listen thread holds this lock until it has reported the connect, so a quick client's
+        ' first command is never reported before it.
+        SyncLock m_connections.SyncRoot
+            NotifyObservers( command )
+        End SyncLock
     End Sub
 
     ''' <summary>
