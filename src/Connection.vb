@@ -47,6 +47,11 @@ Public Class Connection
     Private Sub Read()
         Dim buffer(4095) As Byte
         Dim count As Integer
+        ' Server hooks CommandReceived just after New returns; nothing is read until it has, so no
+        ' command goes unreported.
+        Do While CommandReceivedEvent Is Nothing AndAlso m_alive
+            Thread.Sleep( 10 )
+        Loop
         Try
             Do
                 If m_socket.Poll( IDLE_TIMEOUT * 1000, SelectMode.SelectRead ) Then
