@@ -14,7 +14,6 @@ Public Class Connection
     Private m_protocol As IProtocol = New SmtpProtocol()
     Private m_handler As IProtocolHandler = New SmtpProtocolHandler()
     Private m_alive As Boolean = True
-    Private m_readThread As Thread
 #End Region
 
 #Region "Events"
@@ -32,10 +31,10 @@ Public Class Connection
         End Try
         AddHandler m_protocol.CommandReceived, AddressOf Protocol_CommandReceived
         Send( m_protocol.GetOnConnectResponse() )
-        m_readThread = New Thread( New ThreadStart( AddressOf Read ) )
-        m_readThread.Name = "Network client read thread"
-        m_readThread.IsBackground = True
-        m_readThread.Start()
+        Dim readThread As New Thread( New ThreadStart( AddressOf Read ) )
+        readThread.Name = "Network client read thread"
+        readThread.IsBackground = True
+        readThread.Start()
     End Sub
 #End Region
 
