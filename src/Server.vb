@@ -59,7 +59,9 @@ Public Class Server
                 m_reclaimThread.Join()
             End If
 
-            m_observers.Clear()
+            SyncLock m_observers
+                m_observers.Clear()
+            End SyncLock
             Dim conn As Connection
             SyncLock m_connections.SyncRoot
                 For Each conn In m_connections
@@ -169,9 +171,11 @@ Public Class Server
     ''' </summary>
     Private Sub NotifyObservers( ByVal message As String )
         Dim observer As IObserver
-        For Each observer In m_observers
-            observer.Notify( message )
-        Next
+        SyncLock m_observers
+            For Each observer In m_observers
+                observer.Notify( message )
+            Next
+        End SyncLock
     End Sub
 
     Private Sub Connection_CommandReceived( ByVal sender As Object, ByVal e As CommandReceivedEventArgs )
@@ -217,7 +221,9 @@ Public Class Server
         If m_observers Is Nothing Then
             m_observers = New ArrayList()
         End If
-        m_observers.Add( observer )
+        SyncLock m_observers
+            m_observers.Add( observer )
+        End SyncLock
     End Sub
 
     Public Sub UnregisterObserver( ByVal observer As IObserver ) Implements IObservable.UnregisterObserver
@@ -226,9 +232,11 @@ Public Class Server
         End If
 
         ' Remove drops only the first occurrence of a duplicate registration.
-        If m_observers.Contains( observer ) Then
-            m_observers.Remove( observer )
-        End If
+        SyncLock m_observers
+            If m_observers.Contains( observer ) Then
+                m_observers.Remove( observer )
+            End If
+        End SyncLock
     End Sub
 #End Region
 

@@ -65,6 +65,24 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub RegisteringWhileLinesAreToldLosesNoLine()
+        Dim seen As New Recorder()
+        Dim other As New Recorder()
+        Using server As New Server( m_port )
+            server.RegisterObserver( seen )
+            Using client As TcpClient = Greeted()
+                Send( client, String.Concat( Enumerable.Repeat( "NOOP" & vbCrLf, 2000 ) ) )
+                Dim deadline As DateTime = DateTime.Now.AddSeconds( 10 )
+                Do While seen.Lines.Count < 2001 AndAlso DateTime.Now < deadline
+                    server.RegisterObserver( other )
+                    server.UnregisterObserver( other )
+                Loop
+                Assert.Equal( 2001, seen.Lines.Count )
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HungUpClientIsClosedAndRemoved()
         Dim seen As New Recorder()
         Using server As New Server( m_port ), client As TcpClient = Greeted()
