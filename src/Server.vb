@@ -48,10 +48,11 @@ Public Class Server
             ' The listen loop checks this flag between 100 ms sleeps, so Join returns within about
             ' one sleep.
             m_listenContinue = False
-            m_listener.Stop()
             If (Not (m_listenerThread) Is Nothing AndAlso m_listenerThread.IsAlive) Then
                 m_listenerThread.Join()
             End If
+            ' Stopped after the Join, as the listen thread creates the listener.
+            m_listener.Stop()
 
             ' The reclaim thread may take up to RECLAIM_TIME to notice the flag.
             m_reclaimContinue = False
