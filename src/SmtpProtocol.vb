@@ -20,7 +20,7 @@ Public Class SmtpProtocol
 	Public Sub Receive(ByVal data As String) Implements IProtocol.Receive
 		' Line feeds are dropped so a carriage return alone ends a line: "HELO x" CR LF yields
 		' "HELO x".
-		m_commandBuffer.Append(data.Replace(ChrW(10), ""))
+		m_commandBuffer.Append(data.Replace(ControlChars.Lf, ""))
 		Me.ExtractCommand()
 
 	End Sub
@@ -33,7 +33,7 @@ Public Class SmtpProtocol
 
 	Private Sub ExtractCommand()
 			Dim c As String = m_commandBuffer.ToString
-			Dim pos As Integer = c.IndexOf(ChrW(13), 0)
+			Dim pos As Integer = c.IndexOf(ControlChars.Cr, 0)
 			
 			Try
 				Do While pos >= 0
@@ -44,7 +44,7 @@ Public Class SmtpProtocol
 				' pos+1 also removes the carriage return.
 				m_commandBuffer.Remove(0, pos+1)
 				c = m_commandBuffer.ToString
-				pos = c.IndexOf(ChrW(13), 0)
+				pos = c.IndexOf(ControlChars.Cr, 0)
 			Loop
 			Finally
 				' A backlog above 32768 characters is discarded, losing any partial line.
@@ -62,7 +62,7 @@ Public Class SmtpProtocol
 #Region "Public Properties"
 
 	Public Function GetOnConnectResponse() As String Implements IProtocol.GetOnConnectResponse
-		Return "220 " + System.Environment.MachineName + " Simple Mail Transfer Test Service Ready" + ChrW(13) + ChrW(10)
+		Return "220 " + System.Environment.MachineName + " Simple Mail Transfer Test Service Ready" + ControlChars.CrLf
 	End Function
 #End Region
 
