@@ -160,9 +160,8 @@ Public Class Server
             ' without an address.
             Try
                 NotifyObservers( String.Format( "Client Disconnect: {0}", c.RemoteEndPoint.Address.ToString ) )
-            Catch ODex As ObjectDisposedException
-                NotifyObservers( String.Format( "Client Disconnect" ) )
-
+            Catch ex As ObjectDisposedException
+                NotifyObservers( "Client Disconnect" )
             End Try
         End SyncLock
     End Sub
@@ -180,12 +179,10 @@ Public Class Server
     End Sub
 
     Private Sub Connection_CommandReceived( ByVal sender As Object, ByVal e As CommandReceivedEventArgs )
-        Dim connection As Connection = CType( sender, Connection )
-        Dim command As String = e.Command
         ' The listen thread holds this lock until it has reported the connect, so a quick client's
         ' first command is never reported before it.
         SyncLock m_connections.SyncRoot
-            NotifyObservers( command )
+            NotifyObservers( e.Command )
         End SyncLock
     End Sub
 

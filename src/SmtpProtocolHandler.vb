@@ -25,7 +25,6 @@ Public Class SmtpProtocolHandler
 #Region "IProtocolHandler Interface"
 		Public Function ExecuteCommand(ByVal command As String) As ExecuteCommandResult Implements IProtocolHandler.ExecuteCommand
 			Dim c4 As String = ""
-			Dim pos As Integer
 
 			If m_state = SMTP_STATE.WaitingForClient Then
 					' Commands shorter than four characters leave c4 empty and get the 500 reply;
@@ -56,8 +55,7 @@ Public Class SmtpProtocolHandler
 		ElseIf m_state = SMTP_STATE.ReceivingDataBlock Then
 			' Only a line that is exactly "." ends the message; every other line, including one
 			' starting with a dot, gets an empty reply.
-			pos = command.IndexOf("."c)
-			If pos = 0 AndAlso command.Length = 1 Then
+			If command.IndexOf("."c) = 0 AndAlso command.Length = 1 Then
 				m_state = SMTP_STATE.WaitingForClient
 				Return New ExecuteCommandResult("250 OK" + ControlChars.CrLf)
 			Else
